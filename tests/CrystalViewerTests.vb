@@ -85,13 +85,14 @@ Public Class CrystalViewerTests
     End Sub
 
     <Fact>
-    Public Sub LocalDiskExportSavesTheFileAndItsCacheEntryDeletesIt()
+    Public Sub LocalDiskExportSavesTheFileForTheCacheCallbackToDelete()
         Dim saved As HttpResponseMessage = _browser.Open("report=AccountBalances", "?format=5&exportOption=LocalDisk")
         Dim target As Match = Regex.Match(saved.Headers.Location.OriginalString, "AccountStatement\.aspx\?filename=(tmp\w+\.pdf)$")
         Assert.True(target.Success, saved.Headers.Location.OriginalString)
         Dim exported As String = Path.Combine(Path.GetTempPath(), target.Groups(1).Value)
         Assert.Contains("1001 | Ana Marin", File.ReadAllText(exported))
 
+        ' What the cache calls when the entry that the export added is removed.
         CrystalViewer.ExportFileCacheRemoveCallback("exportFile", exported, CacheItemRemovedReason.Expired)
         Assert.False(File.Exists(exported))
     End Sub
