@@ -5,14 +5,14 @@ Namespace MelleLio.WsHelpDesk.Proxy
 
     Public Class AppGlobalClient
 
-        Private Function ReadBankData() As DataSet
-            Dim bankData As New DataSet()
-            bankData.ReadXml(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigurationManager.AppSettings("bankServiceDataFile")))
-            Return bankData
-        End Function
+        Private ReadOnly _bankData As New DataSet()
+
+        Public Sub New()
+            _bankData.ReadXml(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigurationManager.AppSettings("bankServiceDataFile")))
+        End Sub
 
         Public Function GetBankVariableValue(ByVal name As String) As String
-            For Each variable As DataRow In ReadBankData().Tables("BankVariable").Rows
+            For Each variable As DataRow In _bankData.Tables("BankVariable").Rows
                 If variable("Name") = name Then
                     Return variable("Value")
                 End If
@@ -24,9 +24,9 @@ Namespace MelleLio.WsHelpDesk.Proxy
         ''' The first table holds the bank's Address and Contact columns.
         ''' </summary>
         Public Function GetBankDetails() As DataSet
-            Dim bankData As DataSet = ReadBankData()
-            bankData.Tables.Remove("BankVariable")
-            Return bankData
+            Dim details As New DataSet()
+            details.Tables.Add(_bankData.Tables("BankDetails").Copy())
+            Return details
         End Function
 
         Public Sub Close()
