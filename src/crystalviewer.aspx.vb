@@ -79,6 +79,11 @@ Public Class CrystalViewer
         ' DraftMode must be stored in ViewState before BindToCrystalViewer, which reads it to
         ' choose the print mode.
         Me.ViewState("DraftMode") = Me.ReportAttributesCopy.DraftMode
+        ' The rebuilt document takes back the paper that Refresh applied.
+        If Me.ViewState("PaperSize") IsNot Nothing Then
+            _reportDocument.PrintOptions.PaperSize = Me.ViewState("PaperSize")
+            _reportDocument.PrintOptions.PaperOrientation = Me.ViewState("PaperOrientation")
+        End If
         BindToCrystalViewer()
         If Not Page.IsPostBack Then
             Me.uxPaperSizeList.DataTextField = "Key"
@@ -160,6 +165,8 @@ Public Class CrystalViewer
         End If
         Me.uxPaperSize.Text = [Enum].GetName(GetType(PaperSize), _reportDocument.PrintOptions.PaperSize)
         Me.uxPaperOrientation.Text = [Enum].GetName(GetType(PaperOrientation), _reportDocument.PrintOptions.PaperOrientation)
+        Me.ViewState("PaperSize") = _reportDocument.PrintOptions.PaperSize
+        Me.ViewState("PaperOrientation") = _reportDocument.PrintOptions.PaperOrientation
 
         BindToCrystalViewer()
     End Sub

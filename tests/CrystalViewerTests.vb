@@ -50,6 +50,9 @@ Public Class CrystalViewerTests
         Assert.Contains("uxPaperSize"">A3</span>", page)
         Assert.Contains("uxPaperOrientation"">Landscape</span>", page)
         Assert.Contains("Paper size: A3, orientation: Landscape", page)
+
+        ' A later postback rebuilds the report and keeps the chosen paper.
+        Assert.Contains("Paper size: A3, orientation: Landscape", Browser.Text(_browser.PostBack(page)))
     End Sub
 
     <Fact>
