@@ -315,7 +315,7 @@ Public Class CrystalViewer
             End If
             Dim mySettings As New System.Drawing.Printing.PrinterSettings()
 
-            Dim mypaperSize As New System.Drawing.Printing.PaperSize()
+            Dim mypaperSize As System.Drawing.Printing.PaperSize = Nothing
             mySettings.PrinterName = defaultPrinterToUse
             For i As Integer = 0 To mySettings.PaperSizes.Count - 1
                 ' Paper names must match exactly. Only the configured value is trimmed.
