@@ -371,9 +371,12 @@ Public Class CrystalViewer
     End Sub
     Private Sub ExportToLocalDisk(ByVal report As CrystalDecisions.CrystalReports.Engine.ReportDocument)
 
-        ' GetTempFileName creates an empty .tmp file. Only its base name is kept and a format
-        ' extension is added later, so tmpAB12.tmp becomes tmpAB12.pdf in the temp folder.
-        Dim tempFilePath As String = Path.Combine(Path.GetTempPath(), Path.GetFileNameWithoutExtension(Path.GetTempFileName()))
+        ' GetTempFileName creates an empty .tmp file, which is deleted. Only its base name is kept
+        ' and a format extension is added later, so tmpAB12.tmp becomes tmpAB12.pdf in the temp
+        ' folder.
+        Dim tempFilePath As String = Path.GetTempFileName()
+        File.Delete(tempFilePath)
+        tempFilePath = Path.Combine(Path.GetTempPath(), Path.GetFileNameWithoutExtension(tempFilePath))
 
         Dim options As New ExportOptions()
         Dim destinationOptions As DiskFileDestinationOptions
@@ -465,7 +468,9 @@ Public Class CrystalViewer
 
     Private Sub Export(ByVal report As CrystalDecisions.CrystalReports.Engine.ReportDocument)
 
-        Dim tempFilePath As String = Path.Combine(Path.GetTempPath(), Path.GetFileNameWithoutExtension(Path.GetTempFileName()))
+        Dim tempFilePath As String = Path.GetTempFileName()
+        File.Delete(tempFilePath)
+        tempFilePath = Path.Combine(Path.GetTempPath(), Path.GetFileNameWithoutExtension(tempFilePath))
         Dim options As New ExportOptions()
         Dim destinationOptions As DiskFileDestinationOptions
 

@@ -66,6 +66,7 @@ Public Class CrystalViewerTests
             Assert.EndsWith(format(2), export.Content.Headers.ContentDisposition.FileName)
             Assert.Equal("attachment", export.Content.Headers.ContentDisposition.DispositionType)
             Assert.Contains("1008 | Max Roth", Browser.Text(export))
+            Assert.False(File.Exists(Path.Combine(Path.GetTempPath(), Path.ChangeExtension(export.Content.Headers.ContentDisposition.FileName, ".tmp"))))
         Next
 
         Dim range As String = Browser.Text(_browser.PostBack(page, "uxExportFormatType=5", "uxUsePageRange=on", "uxFirstPageNumber=2", "uxLastPageNumber=3", "uxDoExportToExcel=Export"))
@@ -94,6 +95,7 @@ Public Class CrystalViewerTests
         Assert.True(target.Success, saved.Headers.Location.OriginalString)
         Dim exported As String = Path.Combine(Path.GetTempPath(), target.Groups(1).Value)
         Assert.Contains("1001 | Ana Marin", File.ReadAllText(exported))
+        Assert.False(File.Exists(Path.ChangeExtension(exported, ".tmp")))
 
         ' What the cache calls when the entry that the export added is removed.
         CrystalViewer.ExportFileCacheRemoveCallback("exportFile", exported, CacheItemRemovedReason.Expired)
