@@ -440,6 +440,7 @@ Public Class CrystalViewer
         End Select
 
 
+        options.ExportFormatType = CInt(Me.uxExportFormatType.SelectedValue)
         options.ExportDestinationType = ExportDestinationType.DiskFile
         destinationOptions = ExportOptions.CreateDiskFileDestinationOptions()
         destinationOptions.DiskFileName = tempFilePath
@@ -448,14 +449,12 @@ Public Class CrystalViewer
         Select Case CInt(Me.uxExportFormatType.SelectedValue)
             Case ExportFormatType.Excel, ExportFormatType.PortableDocFormat, ExportFormatType.ExcelRecord
 
-                Dim excelFilePath As String = Path.Combine(Path.GetDirectoryName(tempFilePath), Path.GetFileNameWithoutExtension(report.FileName))
-                excelFilePath = Path.Combine(excelFilePath, Path.GetFileName(tempFilePath))
                 ' The entry expires Session.Timeout minutes after the export, with an absolute
-                ' expiry and no sliding. With a timeout of 20, the callback deletes the stored
-                ' path 20 minutes later.
-                Page.Cache.Add("exportFile", excelFilePath, Nothing, DateTime.Now.AddMinutes(Page.Session.Timeout), TimeSpan.Zero, _
+                ' expiry and no sliding. With a timeout of 20, the callback deletes the saved file
+                ' 20 minutes later. Each file has an entry of its own.
+                Page.Cache.Add("exportFile" + tempFilePath, tempFilePath, Nothing, DateTime.Now.AddMinutes(Page.Session.Timeout), TimeSpan.Zero, _
                                    CacheItemPriority.Low, New CacheItemRemovedCallback(AddressOf ExportFileCacheRemoveCallback))
-                report.ExportToDisk(ExportFormatType.PortableDocFormat, tempFilePath)
+                report.Export(options)
                 ' uxBack_Click reads this name to build the AccountStatement.aspx redirect.
                 Me.ViewState("filename") = Path.GetFileName(tempFilePath)
         End Select

@@ -100,6 +100,11 @@ Public Class CrystalViewerTests
         ' What the cache calls when the entry that the export added is removed.
         CrystalViewer.ExportFileCacheRemoveCallback("exportFile", exported, CacheItemRemovedReason.Expired)
         Assert.False(File.Exists(exported))
+
+        ' Excel is saved with the Excel options that the page builds: column headings on.
+        saved = _browser.Open("report=AccountBalances", "?format=4&exportOption=LocalDisk")
+        exported = Path.Combine(Path.GetTempPath(), Regex.Match(saved.Headers.Location.OriginalString, "tmp\w+\.xls$").Value)
+        Assert.StartsWith("AccountNo | Holder | Balance", File.ReadAllLines(exported).SkipWhile(Function(line) line.Contains(" = ")).First())
     End Sub
 
     <Fact>

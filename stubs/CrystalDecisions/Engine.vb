@@ -5,7 +5,8 @@
 '     <Subreport Name="Transactions" />
 '   </Report>
 ' What it renders is plain text computed from what it was given: the parameter values set on the
-' report and its sub-reports, then their data rows, RowsPerPage rows a page.
+' report and its sub-reports, the column headings in an Excel export that asks for them, then their
+' data rows, RowsPerPage rows a page.
 Imports CrystalDecisions.Shared
 
 Namespace CrystalDecisions.CrystalReports.Engine
@@ -72,18 +73,21 @@ Namespace CrystalDecisions.CrystalReports.Engine
         End Sub
 
         ''' <summary>
-        ''' The parameters, then the pages of data rows: every page, or only those in the range
-        ''' when the options use one.
+        ''' The parameters, the column headings when Excel options ask for them, then the pages of
+        ''' data rows: every page, or only those in the range when the options use one.
         ''' </summary>
-        Friend Function Render(ByVal pageRange As FormatOptions) As String
+        Friend Function Render(ByVal options As FormatOptions) As String
             Dim text As New StringWriter()
             Dim rows As New List(Of String)
             AddParametersAndRows(text, rows, String.Empty)
             For Each subreport As KeyValuePair(Of String, ReportDocument) In Subreports
                 subreport.Value.AddParametersAndRows(text, rows, subreport.Key)
             Next
+            If TypeOf options Is ExcelFormatOptions AndAlso CType(options, ExcelFormatOptions).ExcelTabHasColumnHeadings AndAlso _data IsNot Nothing Then
+                text.WriteLine(String.Join(" | ", _data.Columns.Cast(Of DataColumn)().Select(Function(column) column.ColumnName)))
+            End If
             For page As Integer = 1 To (rows.Count + RowsPerPage - 1) \ RowsPerPage
-                If pageRange Is Nothing OrElse Not pageRange.UsePageRange OrElse (page >= pageRange.FirstPageNumber AndAlso page <= pageRange.LastPageNumber) Then
+                If options Is Nothing OrElse Not options.UsePageRange OrElse (page >= options.FirstPageNumber AndAlso page <= options.LastPageNumber) Then
                     text.WriteLine("Page " & page)
                     For Each row As String In rows.Skip((page - 1) * RowsPerPage).Take(RowsPerPage)
                         text.WriteLine(row)
@@ -105,8 +109,8 @@ Namespace CrystalDecisions.CrystalReports.Engine
             End If
         End Sub
 
-        Public Sub ExportToDisk(ByVal formatType As ExportFormatType, ByVal fileName As String)
-            File.WriteAllText(fileName, Render(Nothing))
+        Public Sub Export(ByVal options As ExportOptions)
+            File.WriteAllText(options.ExportDestinationOptions.DiskFileName, Render(options.ExportFormatOptions))
         End Sub
 
         ''' <summary>
