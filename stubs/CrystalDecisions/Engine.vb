@@ -33,7 +33,6 @@ Namespace CrystalDecisions.CrystalReports.Engine
         Private ReadOnly _parameterValues As New Dictionary(Of String, Object)
         Private _data As DataTable
 
-        Public ReadOnly Property FileName As String
         Public ReadOnly Property PrintOptions As New PrintOptions()
         Public ReadOnly Property Subreports As New Dictionary(Of String, ReportDocument)
 
@@ -43,7 +42,6 @@ Namespace CrystalDecisions.CrystalReports.Engine
         Public Sub Load(ByVal filename As String)
             Dim report As New XmlDocument()
             report.Load(filename)
-            _FileName = filename
             With report.DocumentElement
                 PrintOptions.PaperSize = [Enum].Parse(GetType(PaperSize), .GetAttribute("PaperSize"))
                 PrintOptions.PaperOrientation = [Enum].Parse(GetType(PaperOrientation), .GetAttribute("PaperOrientation"))
