@@ -64,7 +64,7 @@ Public Class CrystalViewer
             Else
                 ' The referrer path is encoded because it is placed inside a JavaScript string
                 ' literal.
-                Me.uxBack.OnClientClick = "window.open('" + HttpUtility.JavaScriptStringEncode(Request.UrlReferrer.PathAndQuery.ToString()) + "','_self');return false;"
+                Me.uxBack.OnClientClick = "window.open('" + HttpUtility.JavaScriptStringEncode(Request.UrlReferrer.PathAndQuery) + "','_self');return false;"
             End If
             ' The client IDs are passed in so the script can enable the page-range boxes and their
             ' validators together.
@@ -203,7 +203,7 @@ Public Class CrystalViewer
                 End If
                 Dim key As String
                 For Each key In attributesCopy.ReportSource.SubReports.ReportDocumentList.Keys
-                    _reportDocument.Subreports(key.ToString()).SetDataSource(attributesCopy.ReportSource.SubReports.ReportDocumentList.Item(key).DataSource)
+                    _reportDocument.Subreports(key).SetDataSource(attributesCopy.ReportSource.SubReports.ReportDocumentList.Item(key).DataSource)
                 Next
                 For Each parameter As ReportParameter In attributesCopy.ReportSource.ReportParameterList
                     ' A parameter with no SubReport name is set on the main report. Otherwise it
@@ -263,7 +263,7 @@ Public Class CrystalViewer
                 ' When there is no title, ReportNo and ReportTitle keep the report's own values.
                 If String.IsNullOrEmpty(Me.ReportAttributesCopy.ReportTitle) Then
                 Else
-                    .SetParameterValue("ReportNo", (String.Empty))
+                    .SetParameterValue("ReportNo", String.Empty)
 
                     .SetParameterValue("ReportTitle", Me.ReportAttributesCopy.ReportTitle)
                 End If
