@@ -243,8 +243,7 @@ Public Class CrystalViewer
 
             headOffice = fiClient.GetBankVariableValue("BANK_NAME")
 
-            Dim dsFin As New DataSet
-            dsFin = fiClient.GetBankDetails
+            Dim dsFin As DataSet = fiClient.GetBankDetails
 
             ' The client can be closed here because dsFin has already been returned.
             fiClient.Close()
