@@ -297,9 +297,9 @@ Public Class CrystalViewer
     End Sub
     Public Sub SetReportPageSizeFromConfig()
         Try
-            ' Only reports whose stored PaperSize is 39 are changed here. Every other report keeps
-            ' its own size.
-            If _reportDocument.PrintOptions.PaperSize <> 39 Then
+            ' Only reports stored with US standard fanfold paper are changed here. Every other
+            ' report keeps its own size.
+            If _reportDocument.PrintOptions.PaperSize <> PaperSize.USStandardFanfold Then
                 Return
             End If
             ' Both settings are required. If either is missing or empty, the report's paper size
